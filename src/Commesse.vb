@@ -110,7 +110,7 @@ Public Class Commesse
                 Next
                 item.DipendentiValidi = Dipendenti
             End With
-            If OnlyAttiveAtDate = #12:00:00 AM# OrElse item(OnlyAttiveAtDate) Then
+            If OnlyAttiveAtDate = #12:00:00 AM# OrElse item.IsAttiva(OnlyAttiveAtDate) Then
                 MyList.Add(item)
                 Commesse_List.Add(item.Codice, item)
             End If

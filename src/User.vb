@@ -208,7 +208,7 @@ Public Class User
     Dim Ris As String = "OK"
 
     Select Case ConfigurazioniSoftware.CurrentOptions.ConnessioneTipo
-      Case TipoConnessione.SqlServer
+      Case ConnectionTypeClass.SqlServer
         'Aggiorno/Inserisco i dati in Archivio
 
         Dim Connessione As New SqlClient.SqlConnection
