@@ -1,0 +1,63 @@
+Imports System.Windows.Forms
+Imports Xunit
+
+' The tests share the process's message boxes, proxy setting and culture, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Friend Module Aiuti
+
+    ''' <summary>
+    ''' A ConfigurazioniSoftware on a new, empty working folder.
+    ''' </summary>
+    Function NuovaConfigurazione() As ConfigurazioniSoftware
+        Return New ConfigurazioniSoftware(IO.Path.Combine(IO.Path.GetTempPath(), "configurazioni-" & Guid.NewGuid.ToString("N")))
+    End Function
+
+End Module
+
+''' <summary>
+''' While it lives, answers each message box that opens with the next of the given answers (OK once
+''' they run out) and keeps the boxes' texts.
+''' </summary>
+Friend Class RispostaMessaggi
+    Implements IDisposable
+
+    Public ReadOnly Testi As New List(Of String)
+    Private ReadOnly Risposte As Queue(Of DialogResult)
+    Private ReadOnly Attivo As New Threading.ManualResetEventSlim(True)
+    Private ReadOnly Osservatore As Threading.Thread
+
+    Public Sub New(ParamArray Risposte() As DialogResult)
+        Me.Risposte = New Queue(Of DialogResult)(Risposte)
+        Osservatore = New Threading.Thread(AddressOf Osserva) With {.IsBackground = True}
+        Osservatore.Start()
+    End Sub
+
+    Private Sub Osserva()
+        Dim Chiusi As New HashSet(Of Form)
+        Dim CampoTesto = GetType(MessageBox).Assembly.GetType("System.Windows.Forms.MessageBox+MessageBoxForm").GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Do While Attivo.IsSet
+            Threading.Thread.Sleep(50)
+            Try
+                For Each Finestra As Form In Application.OpenForms.Cast(Of Form).ToList
+                    If Chiusi.Contains(Finestra) OrElse Not Finestra.IsHandleCreated OrElse Not Finestra.Visible Then Continue For
+                    Dim Risposta As DialogResult = If(Risposte.Count > 0, Risposte.Peek, DialogResult.OK)
+                    Finestra.Invoke(Sub() Finestra.DialogResult = Risposta)
+                    SyncLock Testi
+                        Testi.Add(CStr(CampoTesto.GetValue(Finestra)))
+                    End SyncLock
+                    If Risposte.Count > 0 Then Risposte.Dequeue()
+                    Chiusi.Add(Finestra)
+                Next
+            Catch ex As InvalidOperationException
+                ' The form list changed or a window was not ready: look again.
+            End Try
+        Loop
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Attivo.Reset()
+        Osservatore.Join()
+    End Sub
+
+End Class
