@@ -77,6 +77,34 @@ Public Class ConfigurazioniTests
     End Sub
 
     <Fact>
+    Public Sub Opzioni_Load_ValoriErratiOIgnoti()
+        Dim cs = NuovaConfigurazione()
+        Dim Parametri As New DataTable("Table1")
+        Parametri.Columns.Add("Codice", GetType(String))
+        Parametri.Columns.Add("Valore", GetType(String))
+        Parametri.Rows.Add("LAST BACKUP", "ieri")
+        Parametri.Rows.Add("NC4-TESTED", "n")
+        Parametri.Rows.Add("CODICE NUOVO", "x")
+        Parametri.Rows.Add("LINGUA", "italiano")
+        Parametri.Rows.Add("RICERCA DIPENDENTE TIPO", "0")
+        Dim ds As New DataSet
+        ds.Tables.Add(Parametri)
+        ds.WriteXml(cs.PercorsoFilesXML & "Parametri.xml", XmlWriteMode.WriteSchema)
+
+        ' A bad date keeps the default, only Y sets a flag, unknown codes are passed over.
+        Dim Prima = Now
+        Dim Opzioni = New ConfigurazioniSoftware(cs.MainDirectory).CurrentOptions
+        Assert.InRange(Opzioni.DataUltimoBackup, Prima.AddMinutes(-1), Now)
+        Assert.False(Opzioni.HasNC4Tested)
+        Assert.Equal("ITALIANO", Opzioni.LinguaUtente)
+
+        ' A connection type that is not a number stops the loading.
+        Parametri.Rows.Add("CONNESSIONE TIPO", "SQL")
+        ds.WriteXml(cs.PercorsoFilesXML & "Parametri.xml", XmlWriteMode.WriteSchema)
+        Assert.Throws(Of FormatException)(Function() New ConfigurazioniSoftware(cs.MainDirectory))
+    End Sub
+
+    <Fact>
     Public Sub User_WriteRead_Roundtrip()
         Dim cs = NuovaConfigurazione()
         With cs.CurrentUser

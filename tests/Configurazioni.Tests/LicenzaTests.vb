@@ -104,6 +104,25 @@ Public Class LicenzaTests
     End Sub
 
     <Fact>
+    Public Sub LicenseClass_FileVecchio_AggiuntaColonnaD4A()
+        Dim cs = NuovaConfigurazione()
+        Dim Vecchio As New DataTable("Table1")
+        Vecchio.Columns.Add("Cxa", GetType(String))
+        Vecchio.Columns.Add("Dxa", GetType(String))
+        Vecchio.Rows.Add("CHIAVE", "123")
+        Dim ds As New DataSet
+        ds.Tables.Add(Vecchio)
+        ds.WriteXml(cs.FileLicenza, XmlWriteMode.WriteSchema)
+
+        cs.CurrentUser.License.Read()
+        Assert.Equal("CHIAVE", cs.CurrentUser.License.RegistrationKey)
+        Assert.Equal(String.Empty, cs.CurrentUser.License.DataUltimoTestAssistenza)
+        Dim Riletto As New DataSet
+        Riletto.ReadXml(cs.FileLicenza)
+        Assert.True(Riletto.Tables(0).Columns.Contains("D4A"))
+    End Sub
+
+    <Fact>
     Public Sub GeneraChiaveLicenzaTest_ScriveRichiestaCifrata()
         Dim cs = NuovaConfigurazione()
         Dim GestioneLicenza = Controlla(cs)
