@@ -61,3 +61,32 @@ Friend Class RispostaMessaggi
     End Sub
 
 End Class
+
+''' <summary>
+''' Runs one of the stand-ins of stubs/ (built beside the tests) on a free port of 127.0.0.1 until
+''' Dispose.
+''' </summary>
+Friend Class StandIn
+    Implements IDisposable
+
+    Public ReadOnly Porta As Integer
+    Private ReadOnly Processo As Process
+
+    Public Sub New(Programma As String, ParamArray Argomenti() As String)
+        Dim Libera As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Libera.Start()
+        Porta = DirectCast(Libera.LocalEndpoint, Net.IPEndPoint).Port
+        Libera.Stop()
+        Dim Avvio As New ProcessStartInfo("mono", String.Join(" ", {IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Programma & ".exe"), Porta.ToString}.Concat(Argomenti))) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        Processo = Process.Start(Avvio)
+        ' The stand-in says when it listens.
+        If Processo.StandardOutput.ReadLine() Is Nothing Then Throw New InvalidOperationException(Programma & " did not start")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Processo.Kill()
+        Processo.WaitForExit()
+    End Sub
+
+End Class
