@@ -214,9 +214,9 @@ Public Class AssistenzaSoftware
 
         End Try
 
-        moSearcher = New System.Management.ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_DiskDrive")
         Dim cOutput = "hd="
         Try
+            moSearcher = New System.Management.ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_DiskDrive")
             For Each oReturn As System.Management.ManagementObject In moSearcher.Get
                 cOutput &= oReturn.Item("SerialNumber").ToString.Trim.Replace("&", "%26")
                 sOutput &= oReturn.Item("SerialNumber").ToString.Trim.Replace("&", "%26")

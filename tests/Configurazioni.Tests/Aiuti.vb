@@ -64,13 +64,14 @@ End Class
 
 ''' <summary>
 ''' Runs one of the stand-ins of stubs/ (built beside the tests) on a free port of 127.0.0.1 until
-''' Dispose.
+''' Dispose, and keeps the lines it writes (the first says that it listens).
 ''' </summary>
 Friend Class StandIn
     Implements IDisposable
 
     Public ReadOnly Porta As Integer
     Private ReadOnly Processo As Process
+    Private ReadOnly Uscita As New List(Of String)
 
     Public Sub New(Programma As String, ParamArray Argomenti() As String)
         Dim Libera As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
@@ -80,9 +81,26 @@ Friend Class StandIn
         Dim Avvio As New ProcessStartInfo("mono", String.Join(" ", {IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Programma & ".exe"), Porta.ToString}.Concat(Argomenti))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
         Processo = Process.Start(Avvio)
-        ' The stand-in says when it listens.
-        If Processo.StandardOutput.ReadLine() Is Nothing Then Throw New InvalidOperationException(Programma & " did not start")
+        AddHandler Processo.OutputDataReceived, Sub(s, e)
+                                                    If e.Data Is Nothing Then Return
+                                                    SyncLock Uscita
+                                                        Uscita.Add(e.Data)
+                                                    End SyncLock
+                                                End Sub
+        Processo.BeginOutputReadLine()
+        Do While Righe.Count = 0
+            If Processo.HasExited Then Throw New InvalidOperationException(Programma & " did not start")
+            Threading.Thread.Sleep(20)
+        Loop
     End Sub
+
+    Public ReadOnly Property Righe As List(Of String)
+        Get
+            SyncLock Uscita
+                Return Uscita.ToList
+            End SyncLock
+        End Get
+    End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Processo.Kill()
