@@ -58,8 +58,8 @@ Public Class ConfigurazioniSoftware
         PercorsoFilesXML = MainDirectory & "XML\"
         PercorsoFilesDB = MainDirectory & "DB\"
         PercorsoFilesCostiRicavi = PercorsoFilesDB & "CostiRicavi\"
-        For Each Cartella In {MainDirectory, PercorsoFilesXML, PercorsoFilesDB, PercorsoFilesCostiRicavi}
-            FunzioniFiles.Directory.Create(Cartella)
+        For Each Percorso As String In {MainDirectory, PercorsoFilesXML, PercorsoFilesDB, PercorsoFilesCostiRicavi}
+            FunzioniFiles.Directory.Create(Percorso)
         Next
 
         CurrentOptions = New Opzioni With {.ConfigurazioniSoftware = Me}
