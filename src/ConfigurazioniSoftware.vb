@@ -70,21 +70,16 @@ Public Class ConfigurazioniSoftware
 
     ''' <summary>
     ''' Fills the given tables, whose columns are already defined, with the rows of a file written
-    ''' by DataSet.WriteXml. The file's tables are matched by name, else by position; columns that
-    ''' a given table lacks are skipped, and values are converted to its column types.
+    ''' by DataSet.WriteXml, table by table in order. Columns that a given table lacks are skipped,
+    ''' and values are converted to its column types.
     ''' </summary>
     Public Sub FastOpenXml(ByVal Tabelle As List(Of DataTable), ByVal NomeFile As String)
         Using dsFile As New DataSet
             dsFile.ReadXml(NomeFile)
             For Indice As Integer = 0 To Tabelle.Count - 1
                 Dim Tabella As DataTable = Tabelle(Indice)
-                Dim Origine As DataTable = Nothing
-                If Tabella.TableName.Length > 0 AndAlso dsFile.Tables.Contains(Tabella.TableName) Then
-                    Origine = dsFile.Tables(Tabella.TableName)
-                ElseIf Indice < dsFile.Tables.Count Then
-                    Origine = dsFile.Tables(Indice)
-                End If
-                If Origine Is Nothing Then Continue For
+                If Indice >= dsFile.Tables.Count Then Exit For
+                Dim Origine As DataTable = dsFile.Tables(Indice)
 
                 Tabella.BeginLoadData()
                 For Each RigaOrigine As DataRow In Origine.Rows
