@@ -151,6 +151,8 @@ Public Class Commesse
                 .Codice = Integer.Parse(CStr(TabellaArchivio.Item(0).Item("Codice")))
                 If TabellaArchivio.Item(0).Item("Descrizione") IsNot DBNull.Value Then .Descrizione = TabellaArchivio.Item(0).Item("Descrizione").ToString
                 If TabellaArchivio.Item(0).Item("Cliente") IsNot DBNull.Value Then .Cliente = TabellaArchivio.Item(0).Item("Cliente").ToString
+                If TabellaArchivio.Item(0).Item("DataInizio") IsNot DBNull.Value Then .DataInizio = CDate(TabellaArchivio.Item(0).Item("DataInizio"))
+                If TabellaArchivio.Item(0).Item("DataFine") IsNot DBNull.Value Then .DataFine = CDate(TabellaArchivio.Item(0).Item("DataFine"))
                 If TabellaArchivio.Item(0).Item("Note") IsNot DBNull.Value Then .Note = TabellaArchivio.Item(0).Item("Note").ToString
 
                 Dim Orari As New List(Of Integer)
@@ -255,6 +257,7 @@ Public Class Commesse
         ds.WriteXml(NomeFileCommesseAllegati, XmlWriteMode.WriteSchema)
         ds.Tables.Clear()
         ds.Dispose()
+        mExit = True
 
         Return mExit
 

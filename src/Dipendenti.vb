@@ -643,6 +643,7 @@ Public Class Dipendenti
             Riga("Minuti") = OrarioRecord.Minuti
         Next
         OreStandard_SaveTable()
+        Return True
     End Function
     ''' <summary>
     ''' Removes an employee's standard hours and rewrites the file. The default of -1 removes every
@@ -956,6 +957,7 @@ Public Class Dipendenti
         DS.WriteXml(NomeFileDipendentiOrariResidui, System.Data.XmlWriteMode.WriteSchema)
         DS.Tables.Clear()
         DS.Dispose()
+        Return True
     End Function
     ''' <summary>
     ''' Removes one employee's rows and rewrites the file. It works on whatever is in memory, so the
@@ -1040,6 +1042,7 @@ Public Class Dipendenti
         DS.WriteXml(NomeFileDipendentiAllegati, System.Data.XmlWriteMode.WriteSchema)
         DS.Tables.Clear()
         DS.Dispose()
+        Return True
     End Function
     ''' <summary>
     ''' Loads the cache first, then removes every attachment row for the employee, walking backwards

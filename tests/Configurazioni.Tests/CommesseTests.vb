@@ -39,6 +39,8 @@ Public Class CommesseTests
 
         Dim Nord = Archivio.GetCommessa_ByCodice(1)
         Assert.Equal("Acme", Nord.Cliente)
+        Assert.Equal(New Date(2026, 1, 1), Nord.DataInizio)
+        Assert.Equal(New Date(2026, 3, 31), Nord.DataFine)
         Assert.Equal({1, 2}, Nord.OrariValidi)
         Assert.Equal({5}, Nord.DipendentiValidi)
         Assert.Equal(0, Archivio.GetCommessa_ByCodice(9).Codice)
@@ -71,9 +73,9 @@ Public Class CommesseTests
     <Fact>
     Public Sub Commesse_Allegati_SalvaCaricaElimina()
         Dim Archivio As New Commesse With {.ConfigurazioniSoftware = NuovaConfigurazione()}
-        Archivio.SaveAllegati(1, New List(Of AllegatoCommessaClass) From {
+        Assert.True(Archivio.SaveAllegati(1, New List(Of AllegatoCommessaClass) From {
             New AllegatoCommessaClass With {.Descrizione = "Progetto", .FileName = "progetto.dwg"},
-            New AllegatoCommessaClass With {.Descrizione = "Offerta", .FileName = "offerta.pdf"}})
+            New AllegatoCommessaClass With {.Descrizione = "Offerta", .FileName = "offerta.pdf"}}))
         Archivio.SaveAllegati(2, New List(Of AllegatoCommessaClass) From {New AllegatoCommessaClass With {.Descrizione = "Foto", .FileName = "foto.jpg"}})
         Assert.Equal({"progetto.dwg", "offerta.pdf"}, Archivio.LoadAllegati(1).Select(Function(a) a.FileName))
 

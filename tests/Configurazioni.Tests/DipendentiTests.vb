@@ -57,10 +57,10 @@ Public Class DipendentiTests
         Dim cs = NuovaConfigurazione()
         Dim Archivio As New Dipendenti With {.ConfigurazioniSoftware = cs}
         Archivio.OreStandard_DeleteByParameter(5)
-        Archivio.SaveOreStandard(New List(Of OrarioStandardClass) From {
+        Assert.True(Archivio.SaveOreStandard(New List(Of OrarioStandardClass) From {
             New OrarioStandardClass With {.DipendenteCodice = 5, .CommessaCodice = 3, .CodiceOrario = 1, .Giorno = 2, .Ore = 4, .Minuti = 30},
             New OrarioStandardClass With {.DipendenteCodice = 5, .CodiceOrario = 1, .Giorno = 1, .Ore = 8},
-            New OrarioStandardClass With {.DipendenteCodice = 6, .CodiceOrario = 1, .Giorno = 1, .Ore = 6}})
+            New OrarioStandardClass With {.DipendenteCodice = 6, .CodiceOrario = 1, .Giorno = 1, .Ore = 6}}))
 
         Archivio = New Dipendenti With {.ConfigurazioniSoftware = cs}
         Dim Ore = Archivio.LoadOreStandard(5)
@@ -80,9 +80,9 @@ Public Class DipendentiTests
     Public Sub Dipendenti_OrariResidui_SostituisceSoloIlDipendente()
         Dim cs = NuovaConfigurazione()
         Dim Archivio As New Dipendenti With {.ConfigurazioniSoftware = cs}
-        Archivio.SaveOrariResidui(5, New List(Of OrarioResiduoClass) From {
+        Assert.True(Archivio.SaveOrariResidui(5, New List(Of OrarioResiduoClass) From {
             New OrarioResiduoClass With {.DataDa = New Date(2026, 7, 1), .DataA = New Date(2026, 12, 31), .OrarioCodice = 2, .Giorni = 1.5},
-            New OrarioResiduoClass With {.DataDa = New Date(2026, 1, 1), .DataA = New Date(2026, 6, 30), .OrarioCodice = 2, .Ore = 3, .Minuti = 15}})
+            New OrarioResiduoClass With {.DataDa = New Date(2026, 1, 1), .DataA = New Date(2026, 6, 30), .OrarioCodice = 2, .Ore = 3, .Minuti = 15}}))
         Archivio.SaveOrariResidui(6, New List(Of OrarioResiduoClass) From {New OrarioResiduoClass With {.OrarioCodice = 4, .Giorni = 2}})
 
         Archivio = New Dipendenti With {.ConfigurazioniSoftware = cs}
@@ -105,9 +105,9 @@ Public Class DipendentiTests
     Public Sub Dipendenti_Allegati_SalvaCaricaElimina()
         Dim cs = NuovaConfigurazione()
         Dim Archivio As New Dipendenti With {.ConfigurazioniSoftware = cs}
-        Archivio.SaveAllegati(5, New List(Of AllegatoDipendenteClass) From {
+        Assert.True(Archivio.SaveAllegati(5, New List(Of AllegatoDipendenteClass) From {
             New AllegatoDipendenteClass With {.Descrizione = "Contratto", .FileName = "contratto.pdf"},
-            New AllegatoDipendenteClass With {.Descrizione = "Visita", .FileName = "visita.pdf"}})
+            New AllegatoDipendenteClass With {.Descrizione = "Visita", .FileName = "visita.pdf"}}))
         Archivio.SaveAllegati(6, New List(Of AllegatoDipendenteClass) From {New AllegatoDipendenteClass With {.Descrizione = "Corso", .FileName = "corso.pdf"}})
 
         Archivio = New Dipendenti With {.ConfigurazioniSoftware = cs}
