@@ -38,7 +38,8 @@ Public Class ConfigurazioniSoftware
     End Property
 
     ''' <summary>
-    ''' Where earlier releases kept the trial file; ControllaLicenza moves it to FileTrial.
+    ''' Where earlier releases kept the trial file. ControllaLicenza copies it over FileTrial only when
+    ''' FileLicenza exists, and deletes it in either case.
     ''' </summary>
     Public ReadOnly Property FileTrial_Old As String
         Get
