@@ -92,15 +92,15 @@ Public Class CommessaClass
 		End Set
 	End Property
 	''' <summary>
-	''' AndAlso binds tighter than OrElse, so equal start and end dates make the order active on any
-	''' date, including when both are unset. Example: 1 Mar to 31 Mar checked on 15 Apr gives False,
-	''' and comparisons include the time of day.
+	''' AndAlso binds tighter than OrElse, so equal start and end dates make the order active at any
+	''' time of that day, and on every date when both are unset. Example: 1 Mar to 31 Mar checked on
+	''' 15 Apr gives False, and comparisons include the time of day.
 	''' </summary>
 	Public ReadOnly Property IsAttiva(ByVal DataConsiderata As DateTime) As Boolean
 		Get
 			If (DataInizio = DateTime.MinValue OrElse DataInizio <= DataConsiderata) AndAlso _
 				(DataFine = DateTime.MinValue OrElse DataFine >= DataConsiderata) _
-			OrElse DataInizio = DataFine Then
+			OrElse DataInizio = DataFine AndAlso DataInizio.Date = DataConsiderata.Date Then
 				Return True
 			Else
 				Return False

@@ -30,6 +30,7 @@ Public Class Commesse
 
     Public Sub LoadTable()
 
+        If dtArchivio Is Nothing Then dtArchivio = New DataTable
         With dtArchivio.Columns
             If .Count = 0 Then
                 .Add("Codice", GetType(Integer))
@@ -122,7 +123,7 @@ Public Class Commesse
 
     Public Function GetCommessaRow(ByVal CodiceCommessa As Integer) As DataRow
 
-        If dtArchivio Is Nothing Then LoadTable()
+        If dtArchivio Is Nothing OrElse dtArchivio.Rows.Count = 0 Then LoadTable()
 
         For Each r As DataRow In dtArchivio.Select("Codice = " & CodiceCommessa.ToString)
             Return r

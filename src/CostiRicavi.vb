@@ -183,9 +183,10 @@ Public Class CostiRicavi
   Public Sub Save(CostiRicaviToSave As List(Of CostoRicavoClass))
 
     ' IDsDipendenteSaved lists the employees whose files must be rewritten. DifferentIDsSaved
-    ' lists the IDs whose old rows have already been removed during this call.
+    ' lists the employee and ID pairs whose old rows have already been removed during this call;
+    ' IDs are numbered per employee, so the same ID of another employee is still replaced.
     Dim IDsDipendenteSaved As New List(Of Integer)
-    Dim DifferentIDsSaved As New List(Of Integer)
+    Dim DifferentIDsSaved As New List(Of Tuple(Of Integer, Integer))
 
     For Each CostoRicavo In CostiRicaviToSave
 
@@ -194,10 +195,11 @@ Public Class CostiRicavi
 
       With dtCostiRicavi(CostoRicavo.DipendenteID)
 
-        ' The first time an ID appears in the list, every existing row with that ID is removed, so
-        ' the list's entries replace it. Later entries with the same ID are simply appended, which
-        ' lets one ID hold several rows. An ID of 0 or less never removes anything.
-        If Not DifferentIDsSaved.Contains(CostoRicavo.ID) AndAlso .Rows.Count > 0 AndAlso CostoRicavo.ID > 0 Then
+        ' The first time an employee's ID appears in the list, every existing row with that ID in
+        ' that employee's table is removed, so the list's entries replace it. Later entries with
+        ' the same ID are simply appended, which lets one ID hold several rows. An ID of 0 or less
+        ' never removes anything.
+        If Not DifferentIDsSaved.Contains(Tuple.Create(CostoRicavo.DipendenteID, CostoRicavo.ID)) AndAlso .Rows.Count > 0 AndAlso CostoRicavo.ID > 0 Then
 
           ' The loop runs backwards so that removing a row does not shift rows that have not been
           ' checked yet.
@@ -206,7 +208,7 @@ Public Class CostiRicavi
             If CInt(ItemRow("ID")) = CostoRicavo.ID Then .Rows.Remove(ItemRow)
           Next
 
-          DifferentIDsSaved.Add(CostoRicavo.ID)
+          DifferentIDsSaved.Add(Tuple.Create(CostoRicavo.DipendenteID, CostoRicavo.ID))
 
         End If
 

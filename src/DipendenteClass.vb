@@ -273,11 +273,12 @@ Public Class DipendenteClass
     ReadOnly Property IsAttivo(ByVal DataConsiderata As Date) As Boolean
         Get
             ' AndAlso binds tighter than OrElse, so this reads (hire unset or hire <= date) and
-            ' (dismissal unset or dismissal >= date), or hire equals dismissal. Example: hired on
-            ' day 1 and dismissed on day 31 of a month, the date day 31 gives True and the
-            ' following day gives False. When hire and dismissal hold the same value, the last
-            ' clause returns True for every date, and with both unset every date is active.
-            If (DataAssunzione = Nothing OrElse DataAssunzione <= DataConsiderata) AndAlso (DataLicenziamento = Nothing OrElse DataLicenziamento >= DataConsiderata) OrElse DataAssunzione = DataLicenziamento Then
+            ' (dismissal unset or dismissal >= date), or hire equals dismissal on that very day.
+            ' Example: hired on day 1 and dismissed on day 31 of a month, the date day 31 gives
+            ' True and the following day gives False. When hire and dismissal hold the same value,
+            ' the last clause returns True at any time of that day only, and with both unset every
+            ' date is active.
+            If (DataAssunzione = Nothing OrElse DataAssunzione <= DataConsiderata) AndAlso (DataLicenziamento = Nothing OrElse DataLicenziamento >= DataConsiderata) OrElse DataAssunzione = DataLicenziamento AndAlso DataAssunzione.Date = DataConsiderata.Date Then
                 Return True
             Else
                 Return False

@@ -70,6 +70,7 @@ Public Class Dipendenti
     ''' </summary>
     Private Sub LoadTable(Optional ConnessioneTipo As ConnectionTypeClass = ConnectionTypeClass.UNDEFINED)
 
+        If dtArchivio Is Nothing Then dtArchivio = New DataTable
         With dtArchivio.Columns
             ' Columns are added only when the table has none. Repeated calls therefore keep one
             ' schema, and FastOpenXml always finds the expected columns.

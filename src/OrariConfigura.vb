@@ -48,11 +48,12 @@ Public Class OrariConfigurazione
     End Property
 
     ''' <summary>
-    ''' Defines the schema on the first call only, so repeated calls never add the columns twice.
-    ''' When the file exists, the table is passed with its path to FastOpenXml; otherwise the table
+    ''' Defines the schema on the first call only, so repeated calls never add the columns twice;
+    ''' a table set to Nothing is first replaced by a new, empty one. When the file exists, the table is passed with its path to FastOpenXml; otherwise the table
     ''' stays empty.
     ''' </summary>
     Private Sub LoadTable()
+        If dtArchivio Is Nothing Then dtArchivio = New DataTable
         With dtArchivio.Columns
             If .Count = 0 Then
                 .Add("Codice", GetType(Integer))
@@ -164,11 +165,11 @@ Public Class OrariConfigurazione
 
     ''' <summary>
     ''' Returns the live row from dtArchivio, so changing it alters the table that SaveTable writes;
-    ''' returns Nothing when no row has that code. Unlike the other loaders, it loads only when the
-    ''' table is Nothing, not when it is empty.
+    ''' returns Nothing when no row has that code. Like the other loaders, it loads when the table
+    ''' is Nothing or empty.
     ''' </summary>
     Public Function GetOrarioConfiguraRow(ByVal CodiceOrarioConfigura As Integer) As DataRow
-        If dtArchivio Is Nothing Then
+        If dtArchivio Is Nothing OrElse dtArchivio.Rows.Count = 0 Then
             LoadTable()
         End If
 

@@ -50,21 +50,29 @@ Public Class CommesseTests
         Archivio.GetCommessaRow(2)("Note") = "Secondo piano"
         Archivio.SaveTable()
         Assert.Equal("Secondo piano", New Commesse With {.ConfigurazioniSoftware = cs}.GetCommessa_ByCodice(2).Note)
+        Assert.Equal("Secondo piano", New Commesse With {.ConfigurazioniSoftware = cs}.GetCommessaRow(2)("Note"))
+        Archivio.dtArchivio = Nothing
+        Assert.Equal(3, Archivio.Load().Count)
     End Sub
 
     <Fact>
-    Public Sub Attivita_EstremiInclusi_DateUgualiSempreAttive()
+    Public Sub Attivita_EstremiInclusi_DateUgualiSoloQuelGiorno()
         Dim Commessa As New CommessaClass With {.DataInizio = New Date(2026, 3, 1), .DataFine = New Date(2026, 3, 31)}
         Assert.True(Commessa.IsAttiva(New Date(2026, 3, 1)))
         Assert.True(Commessa.IsAttiva(New Date(2026, 3, 31)))
         Assert.False(Commessa.IsAttiva(New Date(2026, 4, 1)))
         Assert.False(Commessa.IsAttiva(New Date(2026, 2, 28)))
         Commessa.DataFine = Commessa.DataInizio
-        Assert.True(Commessa.IsAttiva(New Date(2030, 1, 1)))
+        Assert.True(Commessa.IsAttiva(New Date(2026, 3, 1, 8, 0, 0)))
+        Assert.False(Commessa.IsAttiva(New Date(2030, 1, 1)))
 
         Dim Dipendente As New DipendenteClass With {.DataAssunzione = New Date(2026, 3, 1), .DataLicenziamento = New Date(2026, 3, 31)}
         Assert.True(Dipendente.IsAttivo(New Date(2026, 3, 31)))
         Assert.False(Dipendente.IsAttivo(New Date(2026, 3, 31, 8, 0, 0)))
+        Dipendente.DataLicenziamento = Dipendente.DataAssunzione
+        Assert.True(Dipendente.IsAttivo(New Date(2026, 3, 1, 8, 0, 0)))
+        Assert.False(Dipendente.IsAttivo(New Date(2026, 3, 2)))
+        Assert.False(Dipendente.IsAttivo(New Date(2026, 2, 28)))
         Dipendente.DataLicenziamento = Nothing
         Assert.True(Dipendente.IsAttivo(New Date(2030, 1, 1)))
         Assert.False(Dipendente.IsAttivo(New Date(2026, 2, 28)))

@@ -44,6 +44,8 @@ Public Class DipendentiTests
         Archivio = New Dipendenti With {.ConfigurazioniSoftware = cs}
         Assert.Equal("M-2", Archivio.GetDipendente_ByID(2).Matricola)
         Assert.Null(Archivio.GetDipendenteRow(9))
+        Archivio.dtArchivio = Nothing
+        Assert.Equal(3, Archivio.Load().Count)
 
         ' Distinct values, trimmed, compared without case, blanks left out.
         Assert.Equal({"Commercio", "Edile"}, Archivio.GetContrattiDescrizioni.Cast(Of String))

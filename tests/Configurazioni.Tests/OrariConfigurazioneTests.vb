@@ -29,6 +29,9 @@ Public Class OrariConfigurazioneTests
         Orari.GetOrarioConfiguraRow(2)("Descrizione") = "Extra"
         Orari.SaveTable()
         Assert.Equal("Extra", New OrariConfigurazione With {.ConfigurazioniSoftware = cs}.GetOrarioConfigura_ByID(2).Descrizione)
+        Assert.Equal("Extra", New OrariConfigurazione With {.ConfigurazioniSoftware = cs}.GetOrarioConfiguraRow(2)("Descrizione"))
+        Orari.dtArchivio = Nothing
+        Assert.Equal(3, Orari.Load().Count)
     End Sub
 
 End Class

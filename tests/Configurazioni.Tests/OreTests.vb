@@ -29,6 +29,8 @@ Public Class OreTests
         ' Saving an ID again replaces its row.
         Costi.Save(New List(Of CostoRicavoClass) From {Costo(7, 2, New Date(2026, 3, 1), -1, 1, 13)})
         Assert.Equal(13, New CostiRicavi With {.ConfigurazioniSoftware = cs}.GetCostoRicavo_ForDate(7, 1, New Date(2026, 4, 15)).Costo)
+        ' Two employees' rows with the same ID are each replaced.
+        Costi.Save(New List(Of CostoRicavoClass) From {Costo(7, 1, New Date(2026, 1, 1), -1, 1, 11), Costo(8, 1, New Date(2026, 1, 1), -1, 1, 8)})
 
         Costi = New CostiRicavi With {.ConfigurazioniSoftware = cs}
         Assert.Equal(1, Costi.FindFreeCode(8))
@@ -37,7 +39,7 @@ Public Class OreTests
 
         Costi.DeleteForDipendente(7)
         Assert.Empty(New CostiRicavi With {.ConfigurazioniSoftware = cs}.GetCostiRicavi_ForDipendente(7))
-        Assert.Single(New CostiRicavi With {.ConfigurazioniSoftware = cs}.GetCostiRicavi_ForDipendente(8))
+        Assert.Equal(8, Assert.Single(New CostiRicavi With {.ConfigurazioniSoftware = cs}.GetCostiRicavi_ForDipendente(8)).Costo)
     End Sub
 
     <Fact>
