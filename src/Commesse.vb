@@ -136,9 +136,12 @@ Public Class Commesse
 
         Dim ds As New DataSet
         ds.Tables.Add(dtArchivio)
-        ds.WriteXml(FileArchivio, XmlWriteMode.WriteSchema)
-        ds.Tables.Clear()
-        ds.Dispose()
+        Try
+            ds.WriteXml(FileArchivio, XmlWriteMode.WriteSchema)
+        Finally
+            ds.Tables.Clear()
+            ds.Dispose()
+        End Try
 
     End Sub
 

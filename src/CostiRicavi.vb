@@ -244,9 +244,12 @@ Public Class CostiRicavi
     Dim dsSave As New DataSet
     ' Detaching the table afterwards lets it be added to a new DataSet on the next save.
     dsSave.Tables.Add(dtCostiRicavi(DipendenteID))
-    dsSave.WriteXml(ConfigurazioniSoftware.PercorsoFilesCostiRicavi & DipendenteID.ToString.PadLeft(5, "0") & ".xml", XmlWriteMode.WriteSchema)
-    dsSave.Tables.Clear()
-    dsSave.Dispose()
+    Try
+      dsSave.WriteXml(ConfigurazioniSoftware.PercorsoFilesCostiRicavi & DipendenteID.ToString.PadLeft(5, "0") & ".xml", XmlWriteMode.WriteSchema)
+    Finally
+      dsSave.Tables.Clear()
+      dsSave.Dispose()
+    End Try
   End Sub
 
   ''' <summary>

@@ -128,7 +128,7 @@ Public Class Dipendenti
                     Connessione.ConnectionString = Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneString
                     Connessione.Open()
                 Catch Err As SqlException
-
+                    Throw
                 End Try
                 ' Rows are appended to dtArchivio without clearing it first. Every caller in this
                 ' class invokes LoadTable only when the table has no rows.
@@ -250,7 +250,7 @@ Public Class Dipendenti
                     Connessione.ConnectionString = Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneString
                     Connessione.Open()
                 Catch Err As SqlException
-
+                    Throw
                 End Try
                 'SCRITTURA SU ORGANISMI-------------------------------------------------
                 If Dipendente.Codice = 0 Then
@@ -493,9 +493,12 @@ Public Class Dipendenti
     Public Sub SaveTable()
         Dim DS As New DataSet
         DS.Tables.Add(dtArchivio)
-        DS.WriteXml(FileArchivio, System.Data.XmlWriteMode.WriteSchema)
-        DS.Tables.Clear()
-        DS.Dispose()
+        Try
+            DS.WriteXml(FileArchivio, System.Data.XmlWriteMode.WriteSchema)
+        Finally
+            DS.Tables.Clear()
+            DS.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -673,9 +676,12 @@ Public Class Dipendenti
     Private Sub OreStandard_SaveTable()
         Dim DS As New DataSet
         DS.Tables.Add(dtOreStandard)
-        DS.WriteXml(NomeFileOreStandard, System.Data.XmlWriteMode.WriteSchema)
-        DS.Tables.Clear()
-        DS.Dispose()
+        Try
+            DS.WriteXml(NomeFileOreStandard, System.Data.XmlWriteMode.WriteSchema)
+        Finally
+            DS.Tables.Clear()
+            DS.Dispose()
+        End Try
     End Sub
 
 
@@ -746,8 +752,7 @@ Public Class Dipendenti
                     Connessione.ConnectionString = Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneString
                     Connessione.Open()
                 Catch Err As SqlException
-
-
+                    Throw
                 End Try
 
                 ' The column is read with ToString, so a null description is added as an empty
@@ -781,7 +786,7 @@ Public Class Dipendenti
                         ConnessioneSql.ConnectionString = Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneString
                         ConnessioneSql.Open()
                     Catch Err As SqlException
-
+                        Throw
                     End Try
                     'Scrittura tabella SQL
                     Dim alParameters As New List(Of ParametroSql)
@@ -829,7 +834,7 @@ Public Class Dipendenti
                     Connessione.ConnectionString = Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneString
                     Connessione.Open()
                 Catch Err As SqlException
-
+                    Throw
                 End Try
                 Dim alParameters As New List(Of ParametroSql)
                 Dim parameterSQL As ParametroSql
@@ -868,7 +873,7 @@ Public Class Dipendenti
                     Connessione.ConnectionString = Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneString
                     Connessione.Open()
                 Catch Err As SqlException
-
+                    Throw
                 End Try
                 Dim Rec As SqlDataReader = FunzioniDb.SP_RestituisciDataReader(Connessione, "usp_tQualifiche_SelectAll", New List(Of ParametroSql))
                 Do While Rec.Read
@@ -955,9 +960,12 @@ Public Class Dipendenti
         Next
         Dim DS As New DataSet
         DS.Tables.Add(dtOrariResidui)
-        DS.WriteXml(NomeFileDipendentiOrariResidui, System.Data.XmlWriteMode.WriteSchema)
-        DS.Tables.Clear()
-        DS.Dispose()
+        Try
+            DS.WriteXml(NomeFileDipendentiOrariResidui, System.Data.XmlWriteMode.WriteSchema)
+        Finally
+            DS.Tables.Clear()
+            DS.Dispose()
+        End Try
         Return True
     End Function
     ''' <summary>
@@ -979,9 +987,12 @@ Public Class Dipendenti
         End With
         Dim DS As New DataSet
         DS.Tables.Add(dtOrariResidui)
-        DS.WriteXml(NomeFileDipendentiOrariResidui, System.Data.XmlWriteMode.WriteSchema)
-        DS.Tables.Clear()
-        DS.Dispose()
+        Try
+            DS.WriteXml(NomeFileDipendentiOrariResidui, System.Data.XmlWriteMode.WriteSchema)
+        Finally
+            DS.Tables.Clear()
+            DS.Dispose()
+        End Try
         Return True
     End Function
 
@@ -1040,9 +1051,12 @@ Public Class Dipendenti
         Next
         Dim DS As New DataSet
         DS.Tables.Add(dtAllegati)
-        DS.WriteXml(NomeFileDipendentiAllegati, System.Data.XmlWriteMode.WriteSchema)
-        DS.Tables.Clear()
-        DS.Dispose()
+        Try
+            DS.WriteXml(NomeFileDipendentiAllegati, System.Data.XmlWriteMode.WriteSchema)
+        Finally
+            DS.Tables.Clear()
+            DS.Dispose()
+        End Try
         Return True
     End Function
     ''' <summary>
@@ -1064,9 +1078,12 @@ Public Class Dipendenti
         DS.Tables.Add(dtAllegati)
         ' The whole attachments table is rewritten, so other employees' rows survive only because
         ' they were loaded above.
-        DS.WriteXml(NomeFileDipendentiAllegati, System.Data.XmlWriteMode.WriteSchema)
-        DS.Tables.Clear()
-        DS.Dispose()
+        Try
+            DS.WriteXml(NomeFileDipendentiAllegati, System.Data.XmlWriteMode.WriteSchema)
+        Finally
+            DS.Tables.Clear()
+            DS.Dispose()
+        End Try
         Return True
     End Function
 

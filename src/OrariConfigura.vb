@@ -223,17 +223,20 @@ Public Class OrariConfigurazione
 
     ''' <summary>
     ''' The table is added to a temporary DataSet only so it can be written with its schema, which
-    ''' keeps column types across the round trip. Clearing the tables before Dispose detaches
-    ''' dtArchivio, so the next save can add it again.
+    ''' keeps column types across the round trip. Clearing the tables before Dispose, even when the
+    ''' write fails, detaches dtArchivio, so the next save can add it again.
     ''' </summary>
     Public Sub SaveTable()
 
         Dim ds As New DataSet
         With ds
             .Tables.Add(dtArchivio)
-            .WriteXml(FileArchivio, XmlWriteMode.WriteSchema)
-            .Tables.Clear()
-            .Dispose()
+            Try
+                .WriteXml(FileArchivio, XmlWriteMode.WriteSchema)
+            Finally
+                .Tables.Clear()
+                .Dispose()
+            End Try
         End With
     End Sub
 

@@ -220,6 +220,7 @@ Public Class User
           Connessione.ConnectionString = ConfigurazioniSoftware.CurrentOptions.ConnessioneString
           Connessione.Open()
         Catch ex As SqlException
+          Throw
         End Try
 
         'Testo l'esistenza della sede
