@@ -42,10 +42,11 @@ Friend Class RispostaMessaggi
                 For Each Finestra As Form In Application.OpenForms.Cast(Of Form).ToList
                     If Chiusi.Contains(Finestra) OrElse Not Finestra.IsHandleCreated OrElse Not Finestra.Visible Then Continue For
                     Dim Risposta As DialogResult = If(Risposte.Count > 0, Risposte.Peek, DialogResult.OK)
-                    Finestra.Invoke(Sub() Finestra.DialogResult = Risposta)
+                    ' The text is kept before the box closes, so the caller finds it once the box returns.
                     SyncLock Testi
                         Testi.Add(CStr(CampoTesto.GetValue(Finestra)))
                     End SyncLock
+                    Finestra.Invoke(Sub() Finestra.DialogResult = Risposta)
                     If Risposte.Count > 0 Then Risposte.Dequeue()
                     Chiusi.Add(Finestra)
                 Next
