@@ -49,8 +49,8 @@ Public Class OrariConfigurazione
 
     ''' <summary>
     ''' Defines the schema on the first call only, so repeated calls never add the columns twice;
-    ''' a table set to Nothing is first replaced by a new, empty one. When the file exists, the table is passed with its path to FastOpenXml; otherwise the table
-    ''' stays empty.
+    ''' a table set to Nothing is first replaced by a new, empty one. When the file exists, the
+    ''' table is passed with its path to FastOpenXml; otherwise the table stays empty.
     ''' </summary>
     Private Sub LoadTable()
         If dtArchivio Is Nothing Then dtArchivio = New DataTable
