@@ -143,27 +143,27 @@ Public Class Dipendenti
                     ' stays DBNull, which is what the readers below test for. Database names
                     ' differ from local names: COGNOME goes to Cognome, EMAIL to Mail, COMMENTI to
                     ' Note.
-                    If Not Rec1("COGNOME") Is DBNull.Value Then rowArchivio("Cognome") = CStr(Rec1("COGNOME").ToString)
-                    If Not Rec1("NOME") Is DBNull.Value Then rowArchivio("Nome") = CStr(Rec1("NOME").ToString)
-                    If Not Rec1("Indirizzo") Is DBNull.Value Then rowArchivio("Indirizzo") = CStr(Rec1("Indirizzo").ToString)
-                    If Not Rec1("Cap") Is DBNull.Value Then rowArchivio("Cap") = CStr(Rec1("Cap").ToString)
-                    If Not Rec1("Citta") Is DBNull.Value Then rowArchivio("Citta") = CStr(Rec1("Citta").ToString)
-                    If Not Rec1("Provincia") Is DBNull.Value Then rowArchivio("Provincia") = CStr(Rec1("Provincia").ToString)
-                    If Not Rec1("Telefono") Is DBNull.Value Then rowArchivio("Telefono") = CStr(Rec1("Telefono").ToString)
-                    If Not Rec1("CELLULARE") Is DBNull.Value Then rowArchivio("Cellulare") = CStr(Rec1("CELLULARE").ToString)
-                    If Not Rec1("EMAIL") Is DBNull.Value Then rowArchivio("Mail") = CStr(Rec1("EMAIL").ToString)
+                    If Not Rec1("COGNOME") Is DBNull.Value Then rowArchivio("Cognome") = Rec1("COGNOME").ToString
+                    If Not Rec1("NOME") Is DBNull.Value Then rowArchivio("Nome") = Rec1("NOME").ToString
+                    If Not Rec1("Indirizzo") Is DBNull.Value Then rowArchivio("Indirizzo") = Rec1("Indirizzo").ToString
+                    If Not Rec1("Cap") Is DBNull.Value Then rowArchivio("Cap") = Rec1("Cap").ToString
+                    If Not Rec1("Citta") Is DBNull.Value Then rowArchivio("Citta") = Rec1("Citta").ToString
+                    If Not Rec1("Provincia") Is DBNull.Value Then rowArchivio("Provincia") = Rec1("Provincia").ToString
+                    If Not Rec1("Telefono") Is DBNull.Value Then rowArchivio("Telefono") = Rec1("Telefono").ToString
+                    If Not Rec1("CELLULARE") Is DBNull.Value Then rowArchivio("Cellulare") = Rec1("CELLULARE").ToString
+                    If Not Rec1("EMAIL") Is DBNull.Value Then rowArchivio("Mail") = Rec1("EMAIL").ToString
                     If Not Rec1("DataAssunzione") Is DBNull.Value Then rowArchivio("DataAssunzione") = DirectCast(Rec1("DataAssunzione"), Date)
                     If Not Rec1("DataLicenziamento") Is DBNull.Value Then rowArchivio("DataLicenziamento") = DirectCast(Rec1("DataLicenziamento"), Date)
                     If Not Rec1("DataNascita") Is DBNull.Value Then rowArchivio("DataNascita") = DirectCast(Rec1("DataNascita"), Date)
                     If Not Rec1("TipoAssunzione") Is DBNull.Value Then rowArchivio("TipoAssunzione") = DirectCast(Rec1("TipoAssunzione"), Integer)
-                    If Not Rec1("Matricola") Is DBNull.Value Then rowArchivio("Matricola") = CStr(Rec1("Matricola").ToString)
-                    If Not Rec1("Livello") Is DBNull.Value Then rowArchivio("Livello") = CStr(Rec1("Livello").ToString)
-                    If Not Rec1("ContrattoDescrizione") Is DBNull.Value Then rowArchivio("ContrattoDescrizione") = CStr(Rec1("ContrattoDescrizione").ToString)
-                    If Not Rec1("ContrattoNote") Is DBNull.Value Then rowArchivio("ContrattoNote") = CStr(Rec1("ContrattoNote").ToString)
-                    If Not Rec1("Qualifica") Is DBNull.Value Then rowArchivio("Qualifica") = CStr(Rec1("Qualifica").ToString)
-                    If Not Rec1("AutorizzazioneSubAppalto") Is DBNull.Value Then rowArchivio("AutorizzazioneSubAppalto") = CStr(Rec1("AutorizzazioneSubAppalto").ToString)
-                    If Not Rec1("GeneralitaCommittente") Is DBNull.Value Then rowArchivio("GeneralitaCommittente") = CStr(Rec1("GeneralitaCommittente").ToString)
-                    If Not Rec1("COMMENTI") Is DBNull.Value Then rowArchivio("Note") = CStr(Rec1("COMMENTI").ToString)
+                    If Not Rec1("Matricola") Is DBNull.Value Then rowArchivio("Matricola") = Rec1("Matricola").ToString
+                    If Not Rec1("Livello") Is DBNull.Value Then rowArchivio("Livello") = Rec1("Livello").ToString
+                    If Not Rec1("ContrattoDescrizione") Is DBNull.Value Then rowArchivio("ContrattoDescrizione") = Rec1("ContrattoDescrizione").ToString
+                    If Not Rec1("ContrattoNote") Is DBNull.Value Then rowArchivio("ContrattoNote") = Rec1("ContrattoNote").ToString
+                    If Not Rec1("Qualifica") Is DBNull.Value Then rowArchivio("Qualifica") = Rec1("Qualifica").ToString
+                    If Not Rec1("AutorizzazioneSubAppalto") Is DBNull.Value Then rowArchivio("AutorizzazioneSubAppalto") = Rec1("AutorizzazioneSubAppalto").ToString
+                    If Not Rec1("GeneralitaCommittente") Is DBNull.Value Then rowArchivio("GeneralitaCommittente") = Rec1("GeneralitaCommittente").ToString
+                    If Not Rec1("COMMENTI") Is DBNull.Value Then rowArchivio("Note") = Rec1("COMMENTI").ToString
                 Loop
                 ' The reader is closed before its connection, because the reader needs the open
                 ' connection while it is being consumed.
@@ -240,7 +240,7 @@ Public Class Dipendenti
     Public Function SaveOne(Dipendente As DipendenteClass) As String
         Dim Res = "OK"
         Select Case Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneTipo
-            Case 1
+            Case ConnectionTypeClass.SqlServer
                 Dim alParameters As New List(Of ParametroSql)
                 Dim parameterSQL As ParametroSql
 
@@ -777,7 +777,7 @@ Public Class Dipendenti
     Public Function QualificaSave(ByVal Codice As String, Descrizione As String) As String
         Dim Res = "OK"
         Select Case Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneTipo
-            Case 1
+            Case ConnectionTypeClass.SqlServer
                 ' A non-empty code means the description already exists, so nothing is inserted.
                 If Me.QualificaGetCodice(Descrizione).Length = 0 Then
                     'SCRITTURA SQL----------------------------------------------------------
@@ -827,7 +827,7 @@ Public Class Dipendenti
     Public Function QualificaGetCodice(Descrizione As String) As String
         Dim Qualifica As String = String.Empty
         Select Case Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneTipo
-            Case 1
+            Case ConnectionTypeClass.SqlServer
                 'LETTURA DA SQL---------------------------------------------------------------------------
                 Dim Connessione As New SqlConnection
                 Try
@@ -847,7 +847,7 @@ Public Class Dipendenti
                 If Rec.Read Then
                     ' The code is returned as text, exactly as stored. This keeps leading zeros
                     ' such as those produced by QualificaGetCodiceLibero.
-                    Qualifica = CStr(Rec("Codice").ToString)
+                    Qualifica = Rec("Codice").ToString
                 End If
                 Rec.Close()
                 Rec.Dispose()
@@ -866,7 +866,7 @@ Public Class Dipendenti
     Public Function QualificaGetCodiceLibero() As String
         Dim Ris As Integer = 0
         Select Case Me.ConfigurazioniSoftware.CurrentOptions.ConnessioneTipo
-            Case 1
+            Case ConnectionTypeClass.SqlServer
                 'LETTURA DA SQL---------------------------------------------------------------------------
                 Dim Connessione As New SqlConnection
                 Try
@@ -919,10 +919,9 @@ Public Class Dipendenti
         ' The file is read only while the table has no rows, so later calls work on the in-memory
         ' copy.
         If dtOrariResidui Is Nothing OrElse dtOrariResidui.Rows.Count = 0 Then LoadOrariResiduiTable()
-        Dim Vista As New DataView
         ' The integer code is converted to text by the concatenation, for example
         ' "DipendenteCodice = 8". The sort puts earlier ranges first.
-        Vista = New DataView(dtOrariResidui, "DipendenteCodice = " & DipendenteCodice, "DataDa, DataA", DataViewRowState.CurrentRows)
+        Dim Vista As New DataView(dtOrariResidui, "DipendenteCodice = " & DipendenteCodice, "DataDa, DataA", DataViewRowState.CurrentRows)
         For Each Riga As DataRowView In Vista
             Dim OrarioRecord As New OrarioResiduoClass
             With OrarioRecord
@@ -1022,8 +1021,7 @@ Public Class Dipendenti
     Public Function LoadAllegati(ByVal DipendenteCodice As Double) As List(Of AllegatoDipendenteClass)
         If dtAllegati Is Nothing OrElse dtAllegati.Rows.Count = 0 Then LoadAllegatiTable()
         Dim Dipendenti As New List(Of AllegatoDipendenteClass)
-        Dim Vista As New DataView
-        Vista = New DataView(dtAllegati, "DipendenteCodice = " & DipendenteCodice, String.Empty, DataViewRowState.CurrentRows)
+        Dim Vista As New DataView(dtAllegati, "DipendenteCodice = " & DipendenteCodice, String.Empty, DataViewRowState.CurrentRows)
         For Each Riga As DataRowView In Vista
             Dim DipendenteRecord As New AllegatoDipendenteClass
             With DipendenteRecord
