@@ -225,8 +225,7 @@ Public Class Commesse
         Dim mList As New List(Of AllegatoCommessaClass)
 
         Dim dtTable As DataTable = LoadAllegatiTable()
-        Dim CommessaView As New DataView
-        CommessaView = New DataView(dtTable, "CommessaCodice = " & CommessaCodice, String.Empty, DataViewRowState.CurrentRows)
+        Dim CommessaView As New DataView(dtTable, "CommessaCodice = " & CommessaCodice, String.Empty, DataViewRowState.CurrentRows)
         For Each dw As DataRowView In CommessaView
             Dim AllegatoCommessa As New AllegatoCommessaClass
             With AllegatoCommessa

@@ -119,7 +119,6 @@ Public Class Ore
                             OreInArchivio.Add(NuovaOra)
 
                         Next
-                        dtGestioneOrari.Dispose()
                     End Using
                 End If
             Next
