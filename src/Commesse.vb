@@ -268,8 +268,8 @@ Public Class Commesse
 
     Public Function DeleteAllegati(ByVal CommessaCodice As Double) As Boolean
 
-        Dim dtSchedaDefault As DataTable = LoadAllegatiTable()
-        With dtSchedaDefault
+        Dim dtAllegati As DataTable = LoadAllegatiTable()
+        With dtAllegati
             For iCount As Integer = .Rows.Count - 1 To 0 Step -1
                 Dim Riga As DataRow = .Rows(iCount)
                 If DirectCast(Riga.Item("CommessaCodice"), Integer) = CommessaCodice Then .Rows.Remove(Riga)
@@ -277,7 +277,7 @@ Public Class Commesse
         End With
 
         Dim ds As New DataSet
-        ds.Tables.Add(dtSchedaDefault)
+        ds.Tables.Add(dtAllegati)
         ds.WriteXml(NomeFileCommesseAllegati, XmlWriteMode.WriteSchema)
         ds.Tables.Clear()
         ds.Dispose()

@@ -110,15 +110,13 @@ Public Class CostiRicavi
 
       For Each drv As DataRowView In dvCostiRicavi
 
-        Dim currentData As Date = drv("DataDa")
-
         Dim itm As New CostoRicavoClass
 
         With drv
 
           itm.DipendenteID = DipendenteID
           itm.ID = .Item("ID")
-          itm.DataDa = currentData
+          itm.DataDa = .Item("DataDa")
           itm.CommessaID = .Item("CommessaID")
           ' A column holding DBNull leaves the value the item was created with, which is 0.
           If .Item("OrarioID") IsNot DBNull.Value Then itm.OrarioID = .Item("OrarioID")
@@ -255,11 +253,11 @@ Public Class CostiRicavi
   ''' <summary>
   ''' Elimina tutti i costi e ricavi legati al dipendente.
   ''' </summary>
-  Public Sub DeleteForDipendente(DipendendteID As Integer)
+  Public Sub DeleteForDipendente(DipendenteID As Integer)
 
     ' Loads all the employee's rows, marks each one for deletion, and saves. Save then leaves the
     ' table empty and rewrites the file before the file is deleted.
-    Dim CostiRicaviToDelete = GetCostiRicavi_ForDipendente(DipendendteID)
+    Dim CostiRicaviToDelete = GetCostiRicavi_ForDipendente(DipendenteID)
 
     For Each cr As CostoRicavoClass In CostiRicaviToDelete
       cr.Elimina = True
@@ -267,24 +265,24 @@ Public Class CostiRicavi
 
     Save(CostiRicaviToDelete)
 
-    If dtCostiRicavi.ContainsKey(DipendendteID) Then dtCostiRicavi(DipendendteID).Dispose()
+    If dtCostiRicavi.ContainsKey(DipendenteID) Then dtCostiRicavi(DipendenteID).Dispose()
 
-    FunzioniFiles.File.Delete(ConfigurazioniSoftware.PercorsoFilesCostiRicavi & DipendendteID.ToString.PadLeft(5, "0") & ".xml")
+    FunzioniFiles.File.Delete(ConfigurazioniSoftware.PercorsoFilesCostiRicavi & DipendenteID.ToString.PadLeft(5, "0") & ".xml")
 
   End Sub
 
   ''' <summary>
   ''' Effettua il calcolo del primo Codice libero.
   ''' </summary>
-  ''' <param name="DipendendteID">as integer.</param>
+  ''' <param name="DipendenteID">as integer.</param>
   ''' <returns>The find free code.</returns>
-  Public Function FindFreeCode(DipendendteID As Integer) As Integer
+  Public Function FindFreeCode(DipendenteID As Integer) As Integer
 
     ' Reads only the cache and does not call OpenDataBase, so an employee not yet loaded gets 1.
     ' Otherwise the result is the highest ID plus one; for example, IDs 1, 2 and 5 give 6, and
     ' gaps are not reused.
-    If dtCostiRicavi.ContainsKey(DipendendteID) AndAlso dtCostiRicavi(DipendendteID).Rows.Count > 0 Then
-      Dim dvCostiRicavi As New DataView(dtCostiRicavi(DipendendteID), String.Empty, "ID DESC", DataViewRowState.CurrentRows)
+    If dtCostiRicavi.ContainsKey(DipendenteID) AndAlso dtCostiRicavi(DipendenteID).Rows.Count > 0 Then
+      Dim dvCostiRicavi As New DataView(dtCostiRicavi(DipendenteID), String.Empty, "ID DESC", DataViewRowState.CurrentRows)
       Return CInt(dvCostiRicavi(0).Row("ID")) + 1
     Else
       Return 1

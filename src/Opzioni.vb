@@ -67,10 +67,10 @@ Public Class Opzioni
                     ' swallowed and the previous date is kept.
                     Case "LAST BACKUP"
                         Try
-                            Dim CurrTime As String = RigaCorrente.Item("Valore").ToString
-                            Dim PrimaMaschera As New DateTime(Integer.Parse(CurrTime.Substring(6)), Integer.Parse(CurrTime.Substring(3, 2)) _
-                                                              , Integer.Parse(CurrTime.Substring(0, 2)), New GregorianCalendar)
-                            DataUltimoBackup = PrimaMaschera
+                            Dim strDataBackup As String = RigaCorrente.Item("Valore").ToString
+                            Dim dataBackup As New DateTime(Integer.Parse(strDataBackup.Substring(6)), Integer.Parse(strDataBackup.Substring(3, 2)) _
+                                                              , Integer.Parse(strDataBackup.Substring(0, 2)), New GregorianCalendar)
+                            DataUltimoBackup = dataBackup
                         Catch ex As Exception
 
                         End Try
@@ -164,8 +164,8 @@ Public Class Opzioni
     ''' </summary>
     Public Sub Save()
         Dim _ds As New DataSet
-        Dim dtiX As New DataTable
-        With dtiX
+        Dim dtParametri As New DataTable
+        With dtParametri
             .Columns.Add("Codice", System.Type.GetType("System.String"))
             .Columns.Add("Valore", System.Type.GetType("System.String"))
 
@@ -211,10 +211,10 @@ Public Class Opzioni
 
         End With
 
-        _ds.Tables.Add(dtiX)
+        _ds.Tables.Add(dtParametri)
         ' WriteSchema stores the column definitions in the file alongside the rows.
         _ds.WriteXml(ConfigurazioniSoftware.PercorsoFilesXML & "Parametri.xml", XmlWriteMode.WriteSchema)
-        dtiX.Dispose()
+        dtParametri.Dispose()
         _ds.Dispose()
 
         ' Marks that the options now exist on disk, the same state Load sets after reading the

@@ -29,7 +29,7 @@ Public Class OrariConfigurazione
     ''' </summary>
     Public ReadOnly Property FileArchivio() As String
         Get
-            Return ConfigurazioniSoftware.PercorsoFilesDB & "OrariConfigura.xml"
+            Return ConfigurazioniSoftware.PercorsoFilesDB & NomeXml
         End Get
     End Property
 
@@ -115,11 +115,11 @@ Public Class OrariConfigurazione
         End If
 
         If ShowSumOfAll Then
-            Dim TutteLeCommesse As New OrarioConfigurazioneClass
-            TutteLeCommesse.Codice = -99
-            TutteLeCommesse.Descrizione = ConfigurazioniSoftware.DescrizioniInLingua(908)
-            _Ritorno.Add(TutteLeCommesse)
-            OrariConfigura_List.Add(TutteLeCommesse.Codice, TutteLeCommesse)
+            Dim TuttiGliOrari As New OrarioConfigurazioneClass
+            TuttiGliOrari.Codice = -99
+            TuttiGliOrari.Descrizione = ConfigurazioniSoftware.DescrizioniInLingua(908)
+            _Ritorno.Add(TuttiGliOrari)
+            OrariConfigura_List.Add(TuttiGliOrari.Codice, TuttiGliOrari)
         End If
 
         ' An empty OrderBy falls back to the OrariOrdineVisualizza option. The text is handed
@@ -152,12 +152,12 @@ Public Class OrariConfigurazione
         Next
 
         If GetOrarioTotale = True Then
-            Dim _ITot As New OrarioConfigurazioneClass
-            _ITot.Codice = 999999999
-            _ITot.Descrizione = ConfigurazioniSoftware.DescrizioniInLingua(860)
+            Dim _Totale As New OrarioConfigurazioneClass
+            _Totale.Codice = 999999999
+            _Totale.Descrizione = ConfigurazioniSoftware.DescrizioniInLingua(860)
 
-            _Ritorno.Add(_ITot)
-            OrariConfigura_List.Add(_ITot.Codice, _ITot)
+            _Ritorno.Add(_Totale)
+            OrariConfigura_List.Add(_Totale.Codice, _Totale)
         End If
 
         Return _Ritorno
